@@ -13,7 +13,6 @@ Imports System.Security.Principal
 Module modInstaller
     Friend Const g_sAppName As String = "xCELLencrypt"
     Friend g_sCommonAppFldr As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
-    Friend g_Settings As New Dictionary(Of String, String)
     Friend g_dicInstallChecks As New Dictionary(Of String, String)
     Private g_slicTryCnt As String = "00"
 
@@ -271,6 +270,7 @@ Module modInstaller
         If File.Exists(g_setFold & "\user.dat") Then
             Try
                 g_Settings = ReadSettingsFromFile((g_setFold & "\user.dat"))
+                g_slicTryCnt = g_Settings("TryCnt")
                 iSum += c_xeSYS_SETTINGS_FILE
             Catch ex As Exception
                 'pretection code
@@ -286,35 +286,6 @@ Module modInstaller
 
     End Function
 
-    Friend Function ReadSettingsFromFile(ByVal sSetFile As String) As Dictionary(Of String, String)
-        Dim pcol As New Dictionary(Of String, String)
-        Try
-            If File.Exists(sSetFile) Then
-                Dim securePassword As New SecureString
-                For Each c As Char In generateMachineID()
-                    securePassword.AppendChar(c)
-                Next
-                clsSymmetricEncr.AlgorithmName = "RIJNDAEL"
-                clsSymmetricEncr.gSalt = "bleP4bp/4GfCH5j53a+jsk/0crx/CaF71zbzbl3GGjrA"
-                Dim ms As MemoryStream = clsSymmetricEncr.DecyrptString2(ProtectedData.Unprotect(File.ReadAllBytes(sSetFile), Nothing, DataProtectionScope.LocalMachine), Nothing, securePassword, Nothing, 0)
-                ProtectedMemory.Unprotect(ms.GetBuffer(), MemoryProtectionScope.SameLogon)
-
-                Dim xmlDOM As New XmlDocument
-                xmlDOM.PreserveWhitespace = True
-                xmlDOM.LoadXml(Encoding.UTF8.GetString(ms.ToArray).Remove(0, 1).Trim)
-                For Each sN As String In xmlDOM.GetElementsByTagName("settings").Item(0).InnerXml.Trim.Split(Environment.NewLine)
-                    pcol.Add(sN.Trim.Substring(sN.Trim.IndexOf("<") + 1, sN.Trim.IndexOf(">") - 1), sN.Trim.Substring(sN.Trim.IndexOf(">") + 1, sN.Trim.IndexOf("</") - sN.Trim.IndexOf(">") - 1))
-                Next
-                ms.Flush()
-                ms.Dispose()
-            Else
-                Throw New ApplicationException("Unable to read your xCELLencrypt settings file. [101]")
-            End If
-            Return pcol
-        Catch ex As Exception
-            Throw New ApplicationException("Unable to read your xCELLencrypt settings file. [101]")
-        End Try
-    End Function
     Friend Sub createSettingsFile(ByVal sSetFile As String)
         Try
             'the intent of the following is to create a NEW file each time. It is encrypted with the 
@@ -432,6 +403,7 @@ Module modInstaller
             If Not (strProxyServer Is Nothing) Then
                 'result found, check for authentication requirements
                 arrProxyServer = strProxyServer.Split(",")
+                ReDim Preserve arrProxyServer(1)
                 If arrProxyServer(1) = "AUTHENTICATE" Then
                     MsgBox("xCELLencrypt needs to connect to the Internet to complete installation.", MsgBoxStyle.OkOnly, g_sAppName)
                     Dim frmAuthenicate As frmProxyAuth = New frmProxyAuth
@@ -446,7 +418,7 @@ Module modInstaller
                     sPassword = arrPwdText(1).ToString
                 End If
             End If
-            getWebRequest("http://downloads.quadedorcorp.com/thankyou.html?MID=" & generateMachineID.Replace("-", "") & g_sAppName.Substring(5, 3).ToUpper(), False, "GET", Nothing, "Mozilla/5.0 (compatible; MSIE 9.0; Windows NT 6.1; Trident/5.0)", sUsername, sPassword, arrProxyServer(1))
+            getWebRequest("http://downloads.quadedorcorp.com/thankyou.html?MID=" & generateMachineID.Replace("-", "") & g_sAppName.Substring(5, 3).ToUpper(), False, "GET", Nothing, "Mozilla/5.0 (compatible; MSIE 9.0; Windows NT 6.1; Trident/5.0)", sUsername, sPassword, arrProxyServer(0))
             Return True
         Catch oEx As Exception
             Return False

@@ -349,7 +349,7 @@ Public Class connect
 
                         ProtectedMemory.Protect(myData.GetBuffer(), MemoryProtectionScope.SameLogon)
                         If g_Settings("EncWithKey") > 0 Then
-                            Dim Result() As Byte = clsSymmetricEncr.EncryptString2(myData, "_" & g_Settings("EncKeyFile").ToString, Nothing, Nothing)
+                            Dim Result() As Byte = clsSymmetricEncr.EncryptString2(myData, g_Settings("EncKeyFile").ToString, Nothing, readKeyFile(g_Settings("EncKeyFile"))("KeyOwner").Length)
                             myCell.Value = Convert.ToBase64String(Result)
                         Else
                             Dim Result() As Byte = clsSymmetricEncr.EncryptString2(myData, Nothing, g_strPassPhrase, Nothing)
@@ -407,7 +407,7 @@ Public Class connect
 
                     Try
                         If g_Settings("EncWithKey") > 0 Then
-                            Dim myResponse As IO.MemoryStream = clsSymmetricEncr.DecyrptString2(Convert.FromBase64String(myCell.Value.ToString), "_" & g_Settings("EncKeyFile").ToString, Nothing, Nothing, Nothing)
+                            Dim myResponse As IO.MemoryStream = clsSymmetricEncr.DecyrptString2(Convert.FromBase64String(myCell.Value.ToString), g_Settings("EncKeyFile").ToString, Nothing, Nothing, readKeyFile(g_Settings("EncKeyFile"))("KeyOwner").Length)
                             ProtectedMemory.Unprotect(myResponse.GetBuffer(), MemoryProtectionScope.SameLogon)
                             myCell.Formula = UTF8Encoding.UTF8.GetString(myResponse.ToArray())
                             myResponse.Flush()
