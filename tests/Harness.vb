@@ -63,6 +63,12 @@ Friend Module Harness
         Using f As New xeSetup.frmStart, oDialogs As New Dialogs(oProxyAuth)
             f.Show()
             CType(f.Controls(sButton), Button).PerformClick()
+            ' Mono writes registry changes to disk 3 seconds late: now, for the Excel stand-in to read.
+            For Each sKey As String In {"SOFTWARE\Microsoft\Office\Excel\Addins\xCELLencrypt.Connect", "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\xCELLencrypt"}
+                Using oKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(sKey)
+                    If oKey IsNot Nothing Then oKey.Flush()
+                End Using
+            Next
             Return oDialogs.Texts
         End Using
     End Function
@@ -102,6 +108,7 @@ Friend Class Dialogs
             ElseIf oHandler IsNot Nothing Then
                 oHandler(f)
             Else
+                Texts.Add(f.Text)
                 f.Close()
             End If
         Next
@@ -111,3 +118,10 @@ Friend Class Dialogs
         oTimer.Dispose()
     End Sub
 End Class
+
+Friend Module Shown
+    ''' <summary>The values that `show` printed for a cell, in order.</summary>
+    Friend Function Cell(ByVal sOut As String, ByVal sCell As String) As List(Of String)
+        Return sOut.Split(vbLf).Where(Function(s) s.StartsWith(sCell & "=")).Select(Function(s) s.Substring(sCell.Length + 1)).ToList
+    End Function
+End Module
