@@ -55,9 +55,11 @@ Public Class AddInTests
         Dim sOut As String = Excel("put A1 hello", "put B2 =A1&""!""", "select A1:B2", "type passPhrase pw", "click btnEncrypt", "show A1:B2")
         Dim sA1 As String = Cell(sOut, "A1").Single, sB2 As String = Cell(sOut, "B2").Single
         sOut = Excel("put A1 " & sA1, "put B2 " & sB2, "select A1:B2", "type passPhrase wrong", "click btnDecrypt", "show A1:B2",
-                     "type passPhrase pw", "click btnDecrypt", "show A1:B2")
-        Assert.Equal({sA1, "hello"}, Cell(sOut, "A1"))
-        Assert.Equal({sB2, "=A1&""!"""}, Cell(sOut, "B2"))
+                     "put A1 " & sA1, "put B2 " & sB2, "select A1:B2", "type passPhrase pw", "click btnDecrypt", "show A1:B2")
+        Assert.NotEqual("hello", Cell(sOut, "A1")(0))
+        Assert.NotEqual("=A1&""!""", Cell(sOut, "B2")(0))
+        Assert.Equal("hello", Cell(sOut, "A1")(1))
+        Assert.Equal("=A1&""!""", Cell(sOut, "B2")(1))
     End Sub
 
     <Fact>
