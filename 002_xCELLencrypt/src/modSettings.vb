@@ -11,7 +11,7 @@ Imports System.Xml
 Module modSettings
     Friend g_Settings As New Dictionary(Of String, String)
     ' Outside the application folder, so that no uninstall resets the trial.
-    Friend ReadOnly g_SetFold As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\" & "xCELLencrypt"
+    Friend ReadOnly g_SetFold As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\xCELLencrypt"
 
     ''' <summary>
     ''' Reads the settings and the licence into g_Settings, adding what the file does not hold:
