@@ -29,11 +29,15 @@ Public Class frmStart
         Return True
     End Function
 
+    ''' <summary>Runs checkSystem; while Excel runs, tells the user so and returns False.</summary>
+    Private Function excelClosed() As Boolean
+        If checkSystem() Then Return True
+        MsgBox(lblStatus.Text, MsgBoxStyle.Exclamation, g_sAppName)
+        Return False
+    End Function
+
     Private Sub btnInstall_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnInstall.Click
-        If Not checkSystem() Then
-            MsgBox(lblStatus.Text, MsgBoxStyle.Exclamation, g_sAppName)
-            Exit Sub
-        End If
+        If Not excelClosed() Then Exit Sub
         Dim sTransID As String = String.Empty
         If File.Exists("TID.txt") Then sTransID = File.ReadAllText("TID.txt").Trim
         Dim sRegistered As String = If(webRegister(sTransID), "Your copy of xCELLencrypt has been registered.", "xCELLencrypt could not be registered over the Internet.")
@@ -52,10 +56,7 @@ Public Class frmStart
     End Sub
 
     Private Sub btnUninstall_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnUninstall.Click
-        If Not checkSystem() Then
-            MsgBox(lblStatus.Text, MsgBoxStyle.Exclamation, g_sAppName)
-            Exit Sub
-        End If
+        If Not excelClosed() Then Exit Sub
         uninstallApp(2, sAppFold, g_SetFold)
         lblStatus.Text = If(File.Exists(sAppFold & "\" & g_sAppName & ".dll"), "xCELLencrypt could not be uninstalled.", "xCELLencrypt has been uninstalled.")
         btnUninstall.Enabled = False
