@@ -52,14 +52,17 @@ Public Class AddInTests
     <Fact>
     Public Sub DecryptBringsTheCellsBackInALaterSessionWithTheSamePasswordOnly()
         Installed()
-        Dim sOut As String = Excel("put A1 hello", "put B2 =A1&""!""", "select A1:B2", "type passPhrase pw", "click btnEncrypt", "show A1:B2")
-        Dim sA1 As String = Cell(sOut, "A1").Single, sB2 As String = Cell(sOut, "B2").Single
-        sOut = Excel("put A1 " & sA1, "put B2 " & sB2, "select A1:B2", "type passPhrase wrong", "click btnDecrypt", "show A1:B2",
-                     "put A1 " & sA1, "put B2 " & sB2, "select A1:B2", "type passPhrase pw", "click btnDecrypt", "show A1:B2")
+        Dim sLong As String = New String("."c, 300)
+        Dim sOut As String = Excel("put A1 hello", "put B2 =A1&""!""", "put B1 " & sLong, "select A1:B2", "type passPhrase pw", "click btnEncrypt", "show A1:B2")
+        Dim sA1 As String = Cell(sOut, "A1").Single, sB2 As String = Cell(sOut, "B2").Single, sB1 As String = Cell(sOut, "B1").Single
+        Assert.Matches(Base64Cell, sB1)
+        sOut = Excel("put A1 " & sA1, "put B2 " & sB2, "select A1:B2", "type passPhrase wrong", "click btnDecrypt", "press OK", "press OK", "show A1:B2",
+                     "put A1 " & sA1, "put B2 " & sB2, "put B1 " & sB1, "select A1:B2", "type passPhrase pw", "click btnDecrypt", "show A1:B2")
         Assert.NotEqual("hello", Cell(sOut, "A1")(0))
         Assert.NotEqual("=A1&""!""", Cell(sOut, "B2")(0))
         Assert.Equal("hello", Cell(sOut, "A1")(1))
         Assert.Equal("=A1&""!""", Cell(sOut, "B2")(1))
+        Assert.Equal(sLong, Cell(sOut, "B1")(1))
     End Sub
 
     <Fact>
@@ -68,7 +71,7 @@ Public Class AddInTests
         Dim sOut As String = Excel("put B2 a", "put B3 b", "put B4 c", "put D9 d", "type passPhrase pw",
                                    "select B:B", "click btnEncrypt", "selection",
                                    "select 3:3", "click btnDecrypt", "selection",
-                                   "select all", "click btnDecrypt", "selection", "show A1:D9")
+                                   "select all", "click btnDecrypt", "press OK", "press OK", "selection", "show A1:D9")
         Assert.Contains("selection: B2:B4", sOut)
         Assert.Contains("selection: B3" & vbLf, sOut)
         Assert.Contains("selection: B2:D9", sOut)
@@ -103,7 +106,7 @@ Public Class AddInTests
     End Sub
 
     <Fact>
-    Public Sub AKeyFileOfAnotherComputerOrAMissingOneIsRefused()
+    Public Sub AKeyFileOfAnotherComputerAMissingOrAnUnusableOneIsRefused()
         Installed()
         Dim sKey As String = Work & "/protected.key"
         Excel("click btnSettings", "set rdoKeyFileProtected true", "set txtKeyFile " & sKey, "press btnCreate", "press OK")
@@ -116,6 +119,10 @@ Public Class AddInTests
         File.Delete(sKey)
         sOut = Excel("put A1 x", "select A1", "click btnEncrypt", "press OK", "show A1")
         Assert.Contains("Unable to locate key file.", sOut)
+        Assert.Equal({"x"}, Cell(sOut, "A1"))
+        File.WriteAllBytes(sKey, New Byte(206) {})
+        sOut = Excel("click btnSettings", "set rdoKeyFile true", "press OK", "put A1 x", "select A1", "click btnEncrypt", "press OK", "show A1")
+        Assert.Contains("dialog: xCELLencrypt: Error encrypting data.", sOut)
         Assert.Equal({"x"}, Cell(sOut, "A1"))
     End Sub
 

@@ -24,6 +24,20 @@ Public Class InstallerTests
     End Sub
 
     <Fact>
+    Public Sub On64BitWindowsA64BitExcelIsFoundWhereItIsInstalled()
+        Start("EXCEL/EXCEL.exe", "/regserver").WaitForExit()
+        Dim sPath As String = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Office\" & modGetSystemInfo.getExcelVersion() & ".0\Excel\InstallRoot").GetValue("Path")
+        Dim sArch As String = Environment.GetEnvironmentVariable("PROCESSOR_ARCHITECTURE")
+        Environment.SetEnvironmentVariable("PROCESSOR_ARCHITECTURE", "AMD64")
+        Try
+            Assert.Equal(sPath, modGetSystemInfo.getExcelInstallPath(modGetSystemInfo.getExcelVersion()))
+            Assert.Equal(sPath.Substring(0, 2), modGetSystemInfo.getExcelInstallDrive(modGetSystemInfo.getExcelVersion()))
+        Finally
+            Environment.SetEnvironmentVariable("PROCESSOR_ARCHITECTURE", sArch)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub InstallPutsTheAddInInPlaceAndExcelLoadsIt()
         Installed()
         Assert.True(File.Exists(AppFold & "/xCELLencrypt.dll"))
@@ -118,13 +132,20 @@ Public Class InstallerTests
     End Sub
 
     <Fact>
-    Public Sub RegistrationGivesUpOnCancelAndNeedsNoDialogWithoutSignIn()
+    Public Sub RegistrationGivesUpOnCancelOrARefusedSignInAndNeedsNoDialogWithoutSignIn()
         Dim oDefault As Net.IWebProxy = Net.WebRequest.DefaultWebProxy
         Using oAuth As Process = Start("Proxy/Proxy.exe", "18082 ann:secret"), oOpen As Process = Start("Proxy/Proxy.exe", "18083")
             oAuth.StandardOutput.ReadLine() : oOpen.StandardOutput.ReadLine()
             Try
                 Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:18082/")
                 Using New Dialogs(Sub(f) CType(f.Controls("btnCancel"), Button).PerformClick())
+                    Assert.False(modInstaller.webRegister(""))
+                End Using
+                Using New Dialogs(Sub(f)
+                                      f.Controls("txtUser").Text = "ann"
+                                      f.Controls("txtPassword").Text = "wrong"
+                                      CType(f.Controls("btnOK"), Button).PerformClick()
+                                  End Sub)
                     Assert.False(modInstaller.webRegister(""))
                 End Using
                 Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:18083/")
@@ -138,6 +159,23 @@ Public Class InstallerTests
             End Try
             Assert.DoesNotContain("thankyou.html MID=", oAuth.StandardOutput.ReadToEnd())
             Assert.Contains("thankyou.html MID=", oOpen.StandardOutput.ReadToEnd())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ADownloadOfUnknownLengthIsReadToItsEnd()
+        Dim b() As Byte = {0, 1, 2, 250}
+        Using oServer As New Net.HttpListener
+            oServer.Prefixes.Add("http://127.0.0.1:18084/")
+            oServer.Start()
+            Dim oServe As Threading.Tasks.Task = Threading.Tasks.Task.Run(Sub()
+                                                                               Dim c As Net.HttpListenerContext = oServer.GetContext()
+                                                                               c.Response.SendChunked = True
+                                                                               c.Response.OutputStream.Write(b, 0, b.Length)
+                                                                               c.Response.Close()
+                                                                           End Sub)
+            Assert.Equal(Convert.ToBase64String(b), modWebRequest.getWebRequest("http://127.0.0.1:18084/setup.bin", True))
+            oServe.Wait()
         End Using
     End Sub
 End Class

@@ -104,6 +104,7 @@ Module modInstaller
                 myout.Append(newProcess.StandardOutput.ReadToEnd())
                 myout.Append(newProcess.StandardError.ReadToEnd())
                 newProcess.WaitForExit()
+                newProcess.Dispose()
                 g_dicInstallChecks.Add("RGA", myout.ToString)
             Catch ex As Exception
                 g_dicInstallChecks.Add("RGA", ex.Message.ToString)
@@ -124,11 +125,13 @@ Module modInstaller
             End Try
             oReg = Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\Office\Excel\Addins\" & g_sAppName & ".Connect", RegistryKeyPermissionCheck.ReadWriteSubTree)
             If g_dicInstallChecks("OSArch") = 64 And g_dicInstallChecks("ExcelArch") = 32 Then
+                oReg.Close()
                 oReg = Registry.LocalMachine.CreateSubKey("SOFTWARE\Wow6432Node\Microsoft\Office\Excel\Addins\" & g_sAppName & ".Connect", RegistryKeyPermissionCheck.ReadWriteSubTree)
             End If
             oReg.SetValue("FriendlyName", g_sAppName, RegistryValueKind.String)
             oReg.SetValue("Description", "Microsoft Office Excel 2007/2010/2013/2016 Add-In that allows individual cells to be encrypted.", RegistryValueKind.String)
             oReg.SetValue("LoadBehavior", 3, RegistryValueKind.DWord)
+            oReg.Close()
 
             'Add application information
             Dim oReg2 As RegistryKey
@@ -141,6 +144,7 @@ Module modInstaller
             oReg2.SetValue("DisplayIcon", g_sCommonAppFldr & "\PRIBEVIO\" & Path.GetFileName(Reflection.Assembly.GetExecutingAssembly.Location), RegistryValueKind.String)
             fi = New FileInfo(g_AppFold & "\" & g_sAppName & ".dll")
             oReg2.SetValue("EstimatedSize", fi.Length * 0.000976562, RegistryValueKind.DWord)
+            oReg2.Close()
             Try
                 createSettingsFile(g_SetFold & "\user.dat")
                 Set_Folder_Permissions(g_SetFold)
@@ -187,6 +191,7 @@ Module modInstaller
                     newProcess.StartInfo = info
                     newProcess.Start()
                     newProcess.WaitForExit()
+                    newProcess.Dispose()
                 End If
             Catch ex As Exception
                 'Ignore errors related to unregistering the app add-in
@@ -418,7 +423,7 @@ Module modInstaller
                     sPassword = arrPwdText(1).ToString
                 End If
             End If
-            getWebRequest("http://downloads.quadedorcorp.com/thankyou.html?MID=" & generateMachineID.Replace("-", "") & g_sAppName.Substring(5, 3).ToUpper(), False, "GET", Nothing, "Mozilla/5.0 (compatible; MSIE 9.0; Windows NT 6.1; Trident/5.0)", sUsername, sPassword, arrProxyServer(0))
+            If getWebRequest("http://downloads.quadedorcorp.com/thankyou.html?MID=" & generateMachineID.Replace("-", "") & g_sAppName.Substring(5, 3).ToUpper(), False, "GET", Nothing, "Mozilla/5.0 (compatible; MSIE 9.0; Windows NT 6.1; Trident/5.0)", sUsername, sPassword, arrProxyServer(0)) = "-1" Then Return False
             Return True
         Catch oEx As Exception
             Return False

@@ -212,20 +212,18 @@ Friend Class clsSymmetricEncr
 
         If Not keyMetaData Is Nothing Then
 
-            ' The split uses the character count of keyMetaData. This matches the stored UTF-8
-            ' byte count only when the metadata is ASCII.
-            Dim kfMetaData() As Byte = keydata.Take(keyMetaData.Length).ToArray
-            keydata = keydata.Skip(keyMetaData.Length).Take(keydata.Length - keyMetaData.Length).ToArray
+            ' The split uses the UTF-8 byte count of keyMetaData, as GenerateKey stores it.
+            Dim kfMetaData() As Byte = keydata.Take(Encoding.UTF8.GetByteCount(keyMetaData)).ToArray
+            keydata = keydata.Skip(kfMetaData.Length).Take(keydata.Length - kfMetaData.Length).ToArray
             If bprotectKey = True Then
 
-                ' With metadata present, a failed protect or unprotect returns silently and leaves
-                ' the file unchanged. Without metadata, the exception propagates.
+                ' A failed protect or unprotect leaves the file unchanged and its exception propagates.
                 Try
                     keydata = Security.Cryptography.ProtectedData.Protect(keydata, Nothing, System.Security.Cryptography.DataProtectionScope.LocalMachine)
                     kfMetaData = Encoding.UTF8.GetBytes(keyMetaData)
 
                 Catch ex As Exception
-                    Return
+                    Throw
                 End Try
             Else
 
@@ -234,7 +232,7 @@ Friend Class clsSymmetricEncr
                     kfMetaData = Encoding.UTF8.GetBytes(keyMetaData)
 
                 Catch ex As Exception
-                    Return
+                    Throw
                 End Try
             End If
             Dim protk(keydata.Length - 1) As Byte
@@ -301,7 +299,7 @@ Friend Class clsSymmetricEncr
         End Select
 
         If keyfile <> Nothing Then
-            ReadKey(oSymAlg, keyfile)
+            If ReadKey(oSymAlg, keyfile) = "ERROR" Then Throw New CryptographicException("Unable to read the key file.")
 
         Else
 
@@ -354,7 +352,7 @@ Friend Class clsSymmetricEncr
         End Select
 
         If keyfile <> Nothing Then
-            ReadKey(oSymAlg, keyfile)
+            If ReadKey(oSymAlg, keyfile) = "ERROR" Then Throw New CryptographicException("Unable to read the key file.")
 
         Else
 
@@ -400,7 +398,7 @@ Friend Class clsSymmetricEncr
         End Select
 
         If keyfile <> Nothing Then
-            ReadKey(oSymAlg, keyfile)
+            If ReadKey(oSymAlg, keyfile) = "ERROR" Then Throw New CryptographicException("Unable to read the key file.")
 
         Else
 
@@ -457,7 +455,7 @@ Friend Class clsSymmetricEncr
         End Select
 
         If keyfile <> Nothing Then
-            ReadKey(oSymAlg, keyfile)
+            If ReadKey(oSymAlg, keyfile) = "ERROR" Then Throw New CryptographicException("Unable to read the key file.")
         Else
             Dim derive As New _
             Rfc2898DeriveBytes(password, _
@@ -506,7 +504,7 @@ Friend Class clsSymmetricEncr
         End Select
 
         If keyfile <> Nothing Then
-            ReadKey(oSymAlg, keyfile, keyFileMetaSize)
+            If ReadKey(oSymAlg, keyfile, keyFileMetaSize) = "ERROR" Then Throw New CryptographicException("Unable to read the key file.")
         Else
             Dim n As IntPtr = System.Runtime.InteropServices.Marshal.SecureStringToBSTR(password)
             Try
@@ -516,7 +514,7 @@ Friend Class clsSymmetricEncr
                 oSymAlg.Key = derive.GetBytes(32)
                 derive.Reset()
             Catch ex As Exception
-
+                Throw
             Finally
                 System.Runtime.InteropServices.Marshal.ZeroFreeBSTR(n)
             End Try
@@ -567,7 +565,7 @@ Friend Class clsSymmetricEncr
 
 
         If keyfile <> Nothing Then
-            ReadKey(oSymAlg, keyfile, keyFileMetaSize)
+            If ReadKey(oSymAlg, keyfile, keyFileMetaSize) = "ERROR" Then Throw New CryptographicException("Unable to read the key file.")
         Else
             Dim n As IntPtr = System.Runtime.InteropServices.Marshal.SecureStringToBSTR(password)
             Try
@@ -577,7 +575,7 @@ Friend Class clsSymmetricEncr
                 oSymAlg.Key = derive.GetBytes(32)
                 derive.Reset()
             Catch ex As Exception
-
+                Throw
             Finally
                 System.Runtime.InteropServices.Marshal.ZeroFreeBSTR(n)
             End Try

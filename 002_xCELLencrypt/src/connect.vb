@@ -329,6 +329,7 @@ Public Class connect
                 End If
             Else
                 MsgBox("Unable to locate key file. Please verify the file exists in the chosen path.", MsgBoxStyle.OkOnly, "xCELLencrypt")
+                Exit Sub
             End If
         End If
 
@@ -347,6 +348,7 @@ Public Class connect
                     Try
                         myData.Write(UTF8Encoding.UTF8.GetBytes(myCell.Formula.ToString), 0, UTF8Encoding.UTF8.GetBytes(myCell.Formula.ToString).Length)
 
+                        myData.Capacity = (CInt(myData.Capacity / 16) + 1) * 16
                         ProtectedMemory.Protect(myData.GetBuffer(), MemoryProtectionScope.SameLogon)
                         If g_Settings("EncWithKey") > 0 Then
                             Dim Result() As Byte = clsSymmetricEncr.EncryptString2(myData, g_Settings("EncKeyFile").ToString, Nothing, readKeyFile(g_Settings("EncKeyFile"))("KeyOwner").Length)
@@ -356,7 +358,7 @@ Public Class connect
                             myCell.Value = Convert.ToBase64String(Result)
                         End If
                     Catch ex As Exception
-                        If myCell.Value Then
+                        If myCell.Value.ToString <> String.Empty Then
                             MsgBox("Error encrypting data.", MsgBoxStyle.OkOnly, "xCELLencrypt")
                         End If
                     Finally
@@ -392,6 +394,7 @@ Public Class connect
                 End If
             Else
                 MsgBox("Unable to locate key file. Please verify the file exists in the chosen path.", MsgBoxStyle.OkOnly, "xCELLencrypt")
+                Exit Sub
             End If
         End If
 
@@ -421,7 +424,7 @@ Public Class connect
                         End If
 
                     Catch ex As Exception
-                        If myCell.Value Then
+                        If myCell.Value.ToString <> String.Empty Then
                             MsgBox("Error decrypting data.", MsgBoxStyle.OkOnly, "xCELLencrypt")
                         End If
                     End Try

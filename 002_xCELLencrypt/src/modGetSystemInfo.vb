@@ -162,9 +162,10 @@ Module modGetSystemInfo
         On Error Resume Next
         Dim strInstallDrive As String = String.Empty
         Dim rkExcelVersion As Microsoft.Win32.RegistryKey
+        Dim strExcVersion As String = strExcelVersion
         strExcelVersion = strExcelVersion.Substring(strExcelVersion.LastIndexOf(".") + 1) + ".0"
 
-        If getOSarchitecture() = 64 And getExcelArchitecture(strExcelVersion) = 32 Then        '64
+        If getOSarchitecture() = 64 And getExcelArchitecture(strExcVersion) = 32 Then        '64
             rkExcelVersion = Registry.LocalMachine.OpenSubKey("SOFTWARE\Wow6432Node\Microsoft\Office\" + strExcelVersion + "\Excel\InstallRoot", False)
         Else        '32 or 64
             rkExcelVersion = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Office\" + strExcelVersion + "\Excel\InstallRoot", False)
@@ -180,9 +181,10 @@ Module modGetSystemInfo
     Friend Function getExcelInstallPath(strExcelVersion As String) As String
         On Error Resume Next
         Dim rkExcelVersion As Microsoft.Win32.RegistryKey
+        Dim strExcVersion As String = strExcelVersion
         strExcelVersion = strExcelVersion.Substring(strExcelVersion.LastIndexOf(".") + 1) + ".0"
 
-        If getOSarchitecture() = 64 And getExcelArchitecture(strExcelVersion) = 32 Then        '64
+        If getOSarchitecture() = 64 And getExcelArchitecture(strExcVersion) = 32 Then        '64
             rkExcelVersion = Registry.LocalMachine.OpenSubKey("SOFTWARE\Wow6432Node\Microsoft\Office\" + strExcelVersion + "\Excel\InstallRoot", False)
         Else        '32 or 64
             rkExcelVersion = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Office\" + strExcelVersion + "\Excel\InstallRoot", False)
@@ -214,6 +216,7 @@ Module modGetSystemInfo
             Dim subKeys() As String = rkExcelVersion.GetSubKeyNames()
 
             For i As Integer = 0 To subKeys.Length - 1
+                rkExcelVersion.Close()
                 If getOSarchitecture() = 64 And getExcelArchitecture(strExcVersion) = 32 Then        '64
                     rkExcelVersion = Registry.LocalMachine.OpenSubKey("SOFTWARE\Wow6432Node\Microsoft\Office\" + strExcelVersion + "\Registration\" + subKeys(i), False)
                 Else        '32 or 64

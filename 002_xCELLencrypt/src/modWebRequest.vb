@@ -29,11 +29,14 @@ Module modWebRequest
                 myHttpWebRequest.Proxy = myWebProxy
             End If
 
+            '--- User agent
+            myHttpWebRequest.UserAgent = strUserAgent
+
             '--- HTTP POST method
             If strRequestMethod.ToUpper = "POST" Then
-                ' Method and ContentLength must be set before GetRequestStream, and the body must
-                ' be written before GetResponse. A Nothing strPostData throws and surfaces as the
-                ' generic exception.
+                ' Method, ContentLength and the headers must be set before GetRequestStream, and
+                ' the body must be written before GetResponse. A Nothing strPostData throws and
+                ' surfaces as the generic exception.
                 myHttpWebRequest.Method = strRequestMethod.ToUpper
                 myHttpWebRequest.ContentType = "application/x-www-form-urlencoded"
                 Dim bytesForPosting() As Byte = System.Text.Encoding.UTF8.GetBytes(strPostData)
@@ -43,9 +46,6 @@ Module modWebRequest
                 newStream.Close()
             End If
 
-            '--- User agent
-            myHttpWebRequest.UserAgent = strUserAgent
-
             '--- get the web response
             myHttpWebResponse = CType(myHttpWebRequest.GetResponse, HttpWebResponse)
             receiveStream = myHttpWebResponse.GetResponseStream()
@@ -54,8 +54,14 @@ Module modWebRequest
                 Dim myReader As BinaryReader = New BinaryReader(receiveStream)
                 Dim myBinary() As Byte = {}
                 ' Reads exactly ContentLength bytes. When the server sends no length, the value is
-                ' -1, ReadBytes throws, and the generic exception results.
-                myBinary = myReader.ReadBytes(CInt(myHttpWebResponse.ContentLength))
+                ' -1 and the stream is read to its end.
+                If myHttpWebResponse.ContentLength < 0 Then
+                    Dim msBinary As New MemoryStream
+                    receiveStream.CopyTo(msBinary)
+                    myBinary = msBinary.ToArray
+                Else
+                    myBinary = myReader.ReadBytes(CInt(myHttpWebResponse.ContentLength))
+                End If
 
                 strResult = Convert.ToBase64String(myBinary)
 
@@ -77,9 +83,8 @@ Module modWebRequest
             Return strResult
 
         Catch ex As Exception
-            ' This matches the exact English message text. A localized message falls through to
-            ' the generic exception.
-            If ex.Message.Contains("The remote server returned an error: (407) Proxy Authentication Required.") Then Return "-1"
+            ' A proxy's 407 is found by its status code, whatever the language of the message.
+            If TypeOf ex Is WebException AndAlso TypeOf CType(ex, WebException).Response Is HttpWebResponse AndAlso CType(CType(ex, WebException).Response, HttpWebResponse).StatusCode = HttpStatusCode.ProxyAuthenticationRequired Then Return "-1"
             Throw New Exception("Webrequest: Check network configuration.")
         End Try
     End Function
@@ -106,8 +111,8 @@ Module modWebRequest
             strResult = myHttpWebResponse.ResponseUri.ToString
             myHttpWebResponse.Close()
 
-            ' If the final URI is shorter than myURI, Substring throws and the result is Nothing.
-            strResult = strResult.Substring(myURI.Length)
+            ' A final URI that does not start with myURI gives Nothing.
+            strResult = If(strResult.StartsWith(myURI, StringComparison.OrdinalIgnoreCase), strResult.Substring(myURI.Length), Nothing)
         Catch ex As Exception
             strResult = Nothing
         End Try
