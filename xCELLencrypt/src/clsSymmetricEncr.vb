@@ -57,18 +57,18 @@ Friend Class clsSymmetricEncr
     ''' the result as Base64 so it matches GenerateSalt's form.
     ''' </summary>
     Friend Shared Sub ReadSalt(ByVal targetfile As String)
-        Dim vRC As Byte()
+        Dim saltData As Byte()
         Using fstr As New FileStream(targetfile, FileMode.Open)
 
-            ReDim vRC(CInt(fstr.Length - 1))
-            fstr.Read(vRC, 0, CInt(fstr.Length))
+            ReDim saltData(CInt(fstr.Length - 1))
+            fstr.Read(saltData, 0, CInt(fstr.Length))
         End Using
 
         If ProtectKey = True Then
-            vRC = Security.Cryptography.ProtectedData.Unprotect(vRC, Nothing, System.Security.Cryptography.DataProtectionScope.LocalMachine)
-            gSalt = Convert.ToBase64String(vRC)
+            saltData = Security.Cryptography.ProtectedData.Unprotect(saltData, Nothing, System.Security.Cryptography.DataProtectionScope.LocalMachine)
+            gSalt = Convert.ToBase64String(saltData)
         Else
-            gSalt = Convert.ToBase64String(vRC)
+            gSalt = Convert.ToBase64String(saltData)
         End If
     End Sub
     ''' <summary>
@@ -192,7 +192,7 @@ Friend Class clsSymmetricEncr
             fstr.Close()
             fstr.Dispose()
         End Using
-        Return Encoding.UTF8.GetString(encryptedKeyData) & ":" & CType(keysize, String)
+        Return Encoding.UTF8.GetString(encryptedKeyData) & ":" & keysize
     End Function
     ''' <summary>
     ''' Rewrites the key file with protection switched on or off. Metadata, when given, stays at the
@@ -323,11 +323,11 @@ Friend Class clsSymmetricEncr
 
             'write the IV to the beginning of the memory stream
             ms.Write(oSymAlg.IV, 0, oSymAlg.IV.Length)
-            Dim function1 As CryptoStream = New CryptoStream(ms, oSymAlg.CreateEncryptor, CryptoStreamMode.Write)
+            Dim cryptStream As CryptoStream = New CryptoStream(ms, oSymAlg.CreateEncryptor, CryptoStreamMode.Write)
 
             'write the actual payload
-            function1.Write(plainText, 0, plainText.Length)
-            function1.FlushFinalBlock()
+            cryptStream.Write(plainText, 0, plainText.Length)
+            cryptStream.FlushFinalBlock()
 
             Using fstr As New FileStream(outFile, FileMode.Create)
                 ms.WriteTo(fstr)
@@ -370,16 +370,16 @@ Friend Class clsSymmetricEncr
 
         'write the IV to the beginning of the memory stream
         ms.Write(oSymAlg.IV, 0, oSymAlg.IV.Length)
-        Dim function1 As CryptoStream = New CryptoStream(ms, oSymAlg.CreateEncryptor, CryptoStreamMode.Write)
+        Dim cryptStream As CryptoStream = New CryptoStream(ms, oSymAlg.CreateEncryptor, CryptoStreamMode.Write)
 
         'write the actual payload
-        function1.Write(dataBytes, 0, dataBytes.Length)
-        function1.FlushFinalBlock()
+        cryptStream.Write(dataBytes, 0, dataBytes.Length)
+        cryptStream.FlushFinalBlock()
 
         Return ms.ToArray
     End Function
 
-    Friend Shared Sub DecyrptFile(ByVal inFile As String, ByVal outFile As String, Optional ByVal keyfile As String = Nothing, Optional ByVal password As String = Nothing)
+    Friend Shared Sub DecryptFile(ByVal inFile As String, ByVal outFile As String, Optional ByVal keyfile As String = Nothing, Optional ByVal password As String = Nothing)
 
         Dim cipherText() As Byte = Nothing
 
@@ -422,12 +422,12 @@ Friend Class clsSymmetricEncr
             ivIndex = ivIndex + oSymAlg.IV.Length
 
 
-            Dim function1 As CryptoStream = _
+            Dim cryptStream As CryptoStream = _
                     New CryptoStream(ms, oSymAlg.CreateDecryptor, CryptoStreamMode.Write)
 
-            function1.Write(cipherText, ivIndex, cipherText.Length _
+            cryptStream.Write(cipherText, ivIndex, cipherText.Length _
                             - ivIndex)
-            function1.FlushFinalBlock()
+            cryptStream.FlushFinalBlock()
 
             Using fstr As New FileStream(outFile, FileMode.Create)
                 ms.WriteTo(fstr)
@@ -442,7 +442,7 @@ Friend Class clsSymmetricEncr
     End Sub
 
 
-    Friend Shared Function DecyrptString(ByVal data() As Byte, Optional ByVal keyfile As String = Nothing, Optional ByVal password As String = Nothing, Optional ByVal saltFile As String = Nothing) As String
+    Friend Shared Function DecryptString(ByVal data() As Byte, Optional ByVal keyfile As String = Nothing, Optional ByVal password As String = Nothing, Optional ByVal saltFile As String = Nothing) As String
 
 
         Dim oSymAlg As SymmetricAlgorithm
@@ -474,13 +474,13 @@ Friend Class clsSymmetricEncr
         ivIndex = ivIndex + oSymAlg.IV.Length
 
 
-        Dim function1 As CryptoStream = _
+        Dim cryptStream As CryptoStream = _
                 New CryptoStream(ms, oSymAlg.CreateDecryptor, CryptoStreamMode.Write)
 
 
 
-        function1.Write(data, ivIndex, data.Length - ivIndex)
-        function1.FlushFinalBlock()
+        cryptStream.Write(data, ivIndex, data.Length - ivIndex)
+        cryptStream.FlushFinalBlock()
 
         Return Encoding.UTF8.GetString(ms.ToArray)
     End Function
@@ -491,7 +491,7 @@ Friend Class clsSymmetricEncr
     ''' SameLogon scope. The caller must unprotect it before reading. ProtectedMemory requires the
     ''' buffer length to be a multiple of 16 bytes.
     ''' </summary>
-    Friend Shared Function DecyrptString2(ByVal data() As Byte, Optional ByVal keyfile As String = Nothing, Optional ByVal password As SecureString = Nothing, Optional ByVal saltFile As String = Nothing, Optional ByVal keyFileMetaSize As Integer = 0) As MemoryStream
+    Friend Shared Function DecryptString2(ByVal data() As Byte, Optional ByVal keyfile As String = Nothing, Optional ByVal password As SecureString = Nothing, Optional ByVal saltFile As String = Nothing, Optional ByVal keyFileMetaSize As Integer = 0) As MemoryStream
 
 
         Dim oSymAlg As SymmetricAlgorithm
@@ -531,14 +531,14 @@ Friend Class clsSymmetricEncr
         ivIndex = ivIndex + oSymAlg.IV.Length
 
 
-        Dim function1 As CryptoStream = _
+        Dim cryptStream As CryptoStream = _
                 New CryptoStream(ms, oSymAlg.CreateDecryptor, CryptoStreamMode.Write)
 
 
 
-        function1.Write(data, ivIndex, data.Length - ivIndex)
-        function1.FlushFinalBlock()
-        function1.Dispose()
+        cryptStream.Write(data, ivIndex, data.Length - ivIndex)
+        cryptStream.FlushFinalBlock()
+        cryptStream.Dispose()
 
         'Protect the memory
         ProtectedMemory.Protect(ms.GetBuffer, MemoryProtectionScope.SameLogon)
@@ -548,7 +548,7 @@ Friend Class clsSymmetricEncr
 
 
     ''' <summary>
-    ''' Counterpart of DecyrptString2. It expects data's buffer to be protected with SameLogon
+    ''' Counterpart of DecryptString2. It expects data's buffer to be protected with SameLogon
     ''' scope.
     ''' </summary>
     Friend Shared Function EncryptString2(ByVal data As MemoryStream, Optional ByVal keyfile As String = Nothing, Optional ByVal password As SecureString = Nothing, Optional ByVal keyFileMetaSize As Integer = 0) As Byte()
@@ -589,16 +589,16 @@ Friend Class clsSymmetricEncr
 
         'write the IV to the beginning of the memory stream
         ms.Write(oSymAlg.IV, 0, oSymAlg.IV.Length)
-        Dim function1 As CryptoStream = New CryptoStream(ms, oSymAlg.CreateEncryptor, CryptoStreamMode.Write)
+        Dim cryptStream As CryptoStream = New CryptoStream(ms, oSymAlg.CreateEncryptor, CryptoStreamMode.Write)
         'Unprotect the data
         ProtectedMemory.Unprotect(data.GetBuffer, MemoryProtectionScope.SameLogon)
         'write the actual payload
-        function1.Write(data.ToArray, 0, data.ToArray.Length)
+        cryptStream.Write(data.ToArray, 0, data.ToArray.Length)
         ' The caller's stream is disposed here and cannot be used after this call.
         data.Flush()
         data.Dispose()
-        function1.FlushFinalBlock()
-        function1.Close()
+        cryptStream.FlushFinalBlock()
+        cryptStream.Close()
         oSymAlg.Clear()
         Return ms.ToArray
     End Function

@@ -410,13 +410,13 @@ Public Class connect
 
                     Try
                         If g_Settings("EncWithKey") > 0 Then
-                            Dim myResponse As IO.MemoryStream = clsSymmetricEncr.DecyrptString2(Convert.FromBase64String(myCell.Value.ToString), g_Settings("EncKeyFile").ToString, Nothing, Nothing, readKeyFile(g_Settings("EncKeyFile"))("KeyOwner").Length)
+                            Dim myResponse As IO.MemoryStream = clsSymmetricEncr.DecryptString2(Convert.FromBase64String(myCell.Value.ToString), g_Settings("EncKeyFile").ToString, Nothing, Nothing, readKeyFile(g_Settings("EncKeyFile"))("KeyOwner").Length)
                             ProtectedMemory.Unprotect(myResponse.GetBuffer(), MemoryProtectionScope.SameLogon)
                             myCell.Formula = UTF8Encoding.UTF8.GetString(myResponse.ToArray())
                             myResponse.Flush()
                             myResponse.Dispose()
                         Else
-                            Dim myResponse As IO.MemoryStream = clsSymmetricEncr.DecyrptString2(Convert.FromBase64String(myCell.Value.ToString), Nothing, g_strPassPhrase, Nothing, Nothing)
+                            Dim myResponse As IO.MemoryStream = clsSymmetricEncr.DecryptString2(Convert.FromBase64String(myCell.Value.ToString), Nothing, g_strPassPhrase, Nothing, Nothing)
                             ProtectedMemory.Unprotect(myResponse.GetBuffer(), MemoryProtectionScope.SameLogon)
                             myCell.Formula = UTF8Encoding.UTF8.GetString(myResponse.ToArray())
                             myResponse.Flush()

@@ -38,7 +38,7 @@ Module modSettings
                 Next
                 clsSymmetricEncr.AlgorithmName = "RIJNDAEL"
                 clsSymmetricEncr.gSalt = "bleP4bp/4GfCH5j53a+jsk/0crx/CaF71zbzbl3GGjrA"
-                Dim ms As MemoryStream = clsSymmetricEncr.DecyrptString2(ProtectedData.Unprotect(File.ReadAllBytes(sSetFile), Nothing, DataProtectionScope.LocalMachine), Nothing, securePassword, Nothing, 0)
+                Dim ms As MemoryStream = clsSymmetricEncr.DecryptString2(ProtectedData.Unprotect(File.ReadAllBytes(sSetFile), Nothing, DataProtectionScope.LocalMachine), Nothing, securePassword, Nothing, 0)
                 ProtectedMemory.Unprotect(ms.GetBuffer(), MemoryProtectionScope.SameLogon)
 
                 Dim xmlDOM As New XmlDocument

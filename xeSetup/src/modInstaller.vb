@@ -215,7 +215,7 @@ Module modInstaller
                 Try
                     clsSymmetricEncr.AlgorithmName = "RIJNDAEL"
                     clsSymmetricEncr.gSalt = "´/{õúb" & ChrW(21) & ChrW(22) & "Çt‡KXŠ"""
-                    Dim strDelDate As String = clsSymmetricEncr.DecyrptString(File.ReadAllBytes(sFN2), Nothing, generateMachineID, Nothing)
+                    Dim strDelDate As String = clsSymmetricEncr.DecryptString(File.ReadAllBytes(sFN2), Nothing, generateMachineID, Nothing)
                     Dim CurDate As DateTime = Now
                     CurDate = CurDate.ToUniversalTime
 
