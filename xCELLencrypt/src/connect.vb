@@ -110,7 +110,7 @@ Public Class connect
     Public Sub myFormLauncher(ByVal control As IRibbonControl)
         Dim myForm As New Form1
         myForm.ShowDialog()
-        If g_Settings("EncWithKey").ToString = 0 Then
+        If g_Settings("EncWithKey") = 0 Then
             bPassPEnabled = True
             g_Ribbon.InvalidateControl("passPhrase")
         Else
@@ -129,8 +129,8 @@ Public Class connect
 
             Try
                 Dim iCnt As Integer = 0
-                For Each chrBytes As Char In System.Text.Encoding.UTF8.GetChars(byteHandle.Target)
-                    g_strPassPhrase.AppendChar(chrBytes)
+                For Each chrPass As Char In System.Text.Encoding.UTF8.GetChars(byteHandle.Target)
+                    g_strPassPhrase.AppendChar(chrPass)
                     text = text.Remove(iCnt, 1)
                     text = text.Insert(iCnt, "0")
                     iCnt = iCnt + 1
@@ -251,8 +251,7 @@ Public Class connect
 
         If IsEditing() Then
             If applicationObject.Selection.count = 1 Then
-                Dim sendKeysAction As String = "^{Enter}"
-                SendKeys.SendWait(sendKeysAction)
+                SendKeys.SendWait("^{Enter}")
             Else
                 MsgBox("xCELLencrypt cannot encrypt a large selection where you have a cell in edit mode.", MsgBoxStyle.OkOnly, "xCELLencrypt")
                 Exit Sub
@@ -351,7 +350,7 @@ Public Class connect
                         myData.Capacity = (CInt(myData.Capacity / 16) + 1) * 16
                         ProtectedMemory.Protect(myData.GetBuffer(), MemoryProtectionScope.SameLogon)
                         If g_Settings("EncWithKey") > 0 Then
-                            Dim Result() As Byte = clsSymmetricEncr.EncryptString2(myData, g_Settings("EncKeyFile").ToString, Nothing, readKeyFile(g_Settings("EncKeyFile"))("KeyOwner").Length)
+                            Dim Result() As Byte = clsSymmetricEncr.EncryptString2(myData, g_Settings("EncKeyFile"), Nothing, readKeyFile(g_Settings("EncKeyFile"))("KeyOwner").Length)
                             myCell.Value = Convert.ToBase64String(Result)
                         Else
                             Dim Result() As Byte = clsSymmetricEncr.EncryptString2(myData, Nothing, g_strPassPhrase, Nothing)
@@ -410,7 +409,7 @@ Public Class connect
 
                     Try
                         If g_Settings("EncWithKey") > 0 Then
-                            Dim myResponse As IO.MemoryStream = clsSymmetricEncr.DecryptString2(Convert.FromBase64String(myCell.Value.ToString), g_Settings("EncKeyFile").ToString, Nothing, Nothing, readKeyFile(g_Settings("EncKeyFile"))("KeyOwner").Length)
+                            Dim myResponse As IO.MemoryStream = clsSymmetricEncr.DecryptString2(Convert.FromBase64String(myCell.Value.ToString), g_Settings("EncKeyFile"), Nothing, Nothing, readKeyFile(g_Settings("EncKeyFile"))("KeyOwner").Length)
                             ProtectedMemory.Unprotect(myResponse.GetBuffer(), MemoryProtectionScope.SameLogon)
                             myCell.Formula = UTF8Encoding.UTF8.GetString(myResponse.ToArray())
                             myResponse.Flush()
