@@ -65,9 +65,9 @@ Module modSettings
         clsSymmetricEncr.AlgorithmName = "RIJNDAEL"
         clsSymmetricEncr.gSalt = "bleP4bp/4GfCH5j53a+jsk/0crx/CaF71zbzbl3GGjrA"
         Dim ms As New MemoryStream
-        Dim oX As New XmlWriterSettings
-        oX.Indent = True
-        Using xWriter = XmlWriter.Create(ms, oX)
+        Dim oXmlSettings As New XmlWriterSettings
+        oXmlSettings.Indent = True
+        Using xWriter = XmlWriter.Create(ms, oXmlSettings)
             xWriter.WriteStartDocument(True)
             xWriter.WriteStartElement("root")
             xWriter.WriteStartElement("settings")
@@ -86,8 +86,8 @@ Module modSettings
         Next
         ms.Capacity = (CInt(ms.Capacity / 16) + 1) * 16
         ProtectedMemory.Protect(ms.GetBuffer(), MemoryProtectionScope.SameLogon)
-        Dim bytt() As Byte = clsSymmetricEncr.EncryptString2(ms, Nothing, securePassword, 0)
-        File.WriteAllBytes(sSetFile, ProtectedData.Protect(bytt, Nothing, DataProtectionScope.LocalMachine))
+        Dim encryptedSettings() As Byte = clsSymmetricEncr.EncryptString2(ms, Nothing, securePassword, 0)
+        File.WriteAllBytes(sSetFile, ProtectedData.Protect(encryptedSettings, Nothing, DataProtectionScope.LocalMachine))
     End Sub
 
     ''' <summary>

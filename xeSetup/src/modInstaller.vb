@@ -87,7 +87,7 @@ Module modInstaller
             End If
             'register the APPLICATION
             Try
-                Dim sdotNETver As String = System.Runtime.InteropServices.RuntimeEnvironment.GetSystemVersion().ToString
+                Dim sdotNETver As String = System.Runtime.InteropServices.RuntimeEnvironment.GetSystemVersion()
                 Dim sRegAsm As String = "\Microsoft.NET\Framework\" & sdotNETver & "\Regasm.exe"
                 If g_dicInstallChecks("ExcelArch") = 64 Then sRegAsm = "\Microsoft.NET\Framework64\" & sdotNETver & "\Regasm.exe"
                 Dim info As New ProcessStartInfo(Environment.GetEnvironmentVariable("windir") & sRegAsm)
@@ -107,7 +107,7 @@ Module modInstaller
                 newProcess.Dispose()
                 g_dicInstallChecks.Add("RGA", myout.ToString)
             Catch ex As Exception
-                g_dicInstallChecks.Add("RGA", ex.Message.ToString)
+                g_dicInstallChecks.Add("RGA", ex.Message)
                 Throw New Exception("ERROR (200)")
             End Try
             ' Update the registry
@@ -138,7 +138,7 @@ Module modInstaller
             oReg2 = Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\" & g_sAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
             oReg2.SetValue("DisplayName", g_sAppName, RegistryValueKind.String)
             oReg2.SetValue("DisplayVersion", FileVersionInfo.GetVersionInfo(g_AppFold & "\" & g_sAppName & ".dll").FileVersion.ToString(), RegistryValueKind.String)
-            oReg2.SetValue("UninstallString", g_sCommonAppFldr & "\PRIBEVIO\" & Reflection.Assembly.GetExecutingAssembly.GetName().Name.ToString() & ".exe", RegistryValueKind.String)
+            oReg2.SetValue("UninstallString", g_sCommonAppFldr & "\PRIBEVIO\" & Reflection.Assembly.GetExecutingAssembly.GetName().Name & ".exe", RegistryValueKind.String)
             oReg2.SetValue("Publisher", "QuadeDor Solutions, LLC", RegistryValueKind.String)
             oReg2.SetValue("URLInfoAbout", "http://www.QuadeDorSolutions.com", RegistryValueKind.String)
             oReg2.SetValue("DisplayIcon", g_sCommonAppFldr & "\PRIBEVIO\" & Path.GetFileName(Reflection.Assembly.GetExecutingAssembly.Location), RegistryValueKind.String)
@@ -149,7 +149,7 @@ Module modInstaller
                 createSettingsFile(g_SetFold & "\user.dat")
                 Set_Folder_Permissions(g_SetFold)
             Catch ex As Exception
-                g_dicInstallChecks.Add("SET", ex.Message.ToString)
+                g_dicInstallChecks.Add("SET", ex.Message)
                 Throw New ApplicationException("ERROR (400) " & ex.Message)
             End Try
 
@@ -171,7 +171,7 @@ Module modInstaller
                 sb.AppendLine(q.Key & "=" & q.Value)
             Next
             File.WriteAllText(g_AppFold & "\INSTALL_LOG.TXT", Convert.ToBase64String(Encoding.Unicode.GetBytes(sb.ToString)))
-            Throw New ApplicationException(ex.Message.ToString)
+            Throw New ApplicationException(ex.Message)
         End Try
     End Sub
     Friend Sub uninstallApp(ByVal iLvl As Integer, ByVal g_appFold As String, ByVal g_setFold As String)
@@ -179,7 +179,7 @@ Module modInstaller
             Dim sFN As String, sFN2 As String
             Try
                 If File.Exists(g_appFold & "\" & g_sAppName & ".dll") = True Then
-                    Dim sdotNETver As String = System.Runtime.InteropServices.RuntimeEnvironment.GetSystemVersion().ToString
+                    Dim sdotNETver As String = System.Runtime.InteropServices.RuntimeEnvironment.GetSystemVersion()
                     Dim sRegAsm As String = "\Microsoft.NET\Framework\" & sdotNETver & "\Regasm.exe"
                     If g_dicInstallChecks("ExcelArch") = 64 Then sRegAsm = "\Microsoft.NET\Framework64\" & sdotNETver & "\Regasm.exe"
                     Dim info As New ProcessStartInfo(Environment.GetEnvironmentVariable("windir") & sRegAsm)
@@ -245,7 +245,7 @@ Module modInstaller
         For Each myProcess As Process In Process.GetProcesses(".")
             For Each mymodule As ProcessModule In myProcess.Modules
                 If Not mymodule Is Nothing Then
-                    If mymodule.ModuleName.ToString.ToLower.Contains("excel") And mymodule.ModuleName.ToString.ToLower.Contains(".exe") Then
+                    If mymodule.ModuleName.ToLower.Contains("excel") And mymodule.ModuleName.ToLower.Contains(".exe") Then
                         isExcelRunning = True
                         Exit For
                     End If
@@ -303,9 +303,9 @@ Module modInstaller
             clsSymmetricEncr.AlgorithmName = "RIJNDAEL"
             clsSymmetricEncr.gSalt = "bleP4bp/4GfCH5j53a+jsk/0crx/CaF71zbzbl3GGjrA"
             Dim ms As New MemoryStream
-            Dim oX As New XmlWriterSettings
-            oX.Indent = True
-            Using xWriter = XmlWriter.Create(ms, oX)
+            Dim oXmlSettings As New XmlWriterSettings
+            oXmlSettings.Indent = True
+            Using xWriter = XmlWriter.Create(ms, oXmlSettings)
                 xWriter.WriteStartDocument(True)
                 xWriter.WriteStartElement("root")
                 xWriter.WriteStartElement("settings")
@@ -340,10 +340,10 @@ Module modInstaller
             Next
             ms.Capacity = (CInt(ms.Capacity / 16) + 1) * 16
             ProtectedMemory.Protect(ms.GetBuffer(), MemoryProtectionScope.SameLogon)
-            Dim bytt() As Byte = clsSymmetricEncr.EncryptString2(ms, Nothing, securePassword, 0)
+            Dim encryptedSettings() As Byte = clsSymmetricEncr.EncryptString2(ms, Nothing, securePassword, 0)
             ms.Flush()
             ms.Dispose()
-            File.WriteAllBytes(sSetFile, ProtectedData.Protect(bytt, Nothing, DataProtectionScope.LocalMachine))
+            File.WriteAllBytes(sSetFile, ProtectedData.Protect(encryptedSettings, Nothing, DataProtectionScope.LocalMachine))
         Catch ex As Exception
             Throw New ApplicationException("SETTING FILE FAILURE " & ex.Message)
         End Try
@@ -411,16 +411,16 @@ Module modInstaller
                 ReDim Preserve arrProxyServer(1)
                 If arrProxyServer(1) = "AUTHENTICATE" Then
                     MsgBox("xCELLencrypt needs to connect to the Internet to complete installation.", MsgBoxStyle.OkOnly, g_sAppName)
-                    Dim frmAuthenicate As frmProxyAuth = New frmProxyAuth
-                    frmAuthenicate.PassedText = arrProxyServer(0)
-                    frmAuthenicate.ShowDialog()
+                    Dim frmAuthenticate As frmProxyAuth = New frmProxyAuth
+                    frmAuthenticate.PassedText = arrProxyServer(0)
+                    frmAuthenticate.ShowDialog()
                     Dim arrPwdText() As String
-                    arrPwdText = frmAuthenicate.PassedText.Split(",")
+                    arrPwdText = frmAuthenticate.PassedText.Split(",")
                     If arrPwdText(0).Equals("CANCEL") Then
                         Throw New Exception("Proxy Credentials Cancelled.")
                     End If
-                    sUsername = arrPwdText(0).ToString
-                    sPassword = arrPwdText(1).ToString
+                    sUsername = arrPwdText(0)
+                    sPassword = arrPwdText(1)
                 End If
             End If
             If getWebRequest("http://downloads.quadedorcorp.com/thankyou.html?MID=" & generateMachineID.Replace("-", "") & g_sAppName.Substring(5, 3).ToUpper(), False, "GET", Nothing, "Mozilla/5.0 (compatible; MSIE 9.0; Windows NT 6.1; Trident/5.0)", sUsername, sPassword, arrProxyServer(0)) = "-1" Then Return False
