@@ -47,43 +47,43 @@ Module modInstaller
     ''' <summary>
     ''' Starts installation process of an application add-in.
     ''' </summary>
-    ''' <param name="g_AppFold">Application install folder</param>
-    ''' <param name="g_SetFold">Settings file storeage folder</param>
-    Friend Sub installApp(ByVal g_AppFold As String, ByVal g_SetFold As String)
+    ''' <param name="sAppFold">Application install folder</param>
+    ''' <param name="sSetFold">Settings file storeage folder</param>
+    Friend Sub installApp(ByVal sAppFold As String, ByVal sSetFold As String)
         Dim oReg As RegistryKey
         Try
             Dim fi As System.IO.FileInfo
-            Directory.CreateDirectory(g_AppFold)
-            Directory.CreateDirectory(g_SetFold)
-            unPackResource(g_sAppName, g_AppFold & "\" & g_sAppName & ".dll", False)
-            g_dicInstallChecks.Add("DLL", File.Exists(g_AppFold & "\" & g_sAppName & ".dll"))
+            Directory.CreateDirectory(sAppFold)
+            Directory.CreateDirectory(sSetFold)
+            unPackResource(g_sAppName, sAppFold & "\" & g_sAppName & ".dll", False)
+            g_dicInstallChecks.Add("DLL", File.Exists(sAppFold & "\" & g_sAppName & ".dll"))
 
-            unPackResource("Eula", g_AppFold & "\" & "eula.txt", True)
-            g_dicInstallChecks.Add("EUL", File.Exists(g_AppFold & "\" & "eula.txt"))
-            File.SetAttributes(g_AppFold & "\" & "eula.txt", IO.FileAttributes.ReadOnly)
+            unPackResource("Eula", sAppFold & "\" & "eula.txt", True)
+            g_dicInstallChecks.Add("EUL", File.Exists(sAppFold & "\" & "eula.txt"))
+            File.SetAttributes(sAppFold & "\" & "eula.txt", IO.FileAttributes.ReadOnly)
 
             If File.Exists("license.xml") = True Then
-                File.Copy("license.xml", g_SetFold & "\license.xml", True)
-                If File.Exists("TID.txt") = True Then File.Copy("TID.txt", g_SetFold & "\TID.txt", True)
+                File.Copy("license.xml", sSetFold & "\license.xml", True)
+                If File.Exists("TID.txt") = True Then File.Copy("TID.txt", sSetFold & "\TID.txt", True)
             Else
-                unPackResource("license_trial", g_SetFold & "\license.xml", True)
+                unPackResource("license_trial", sSetFold & "\license.xml", True)
             End If
-            g_dicInstallChecks.Add("LIC", File.Exists(g_SetFold & "\license.xml"))
+            g_dicInstallChecks.Add("LIC", File.Exists(sSetFold & "\license.xml"))
 
             'Add Microsoft Visual Basic for Applications Extensibility 5.3 (gatherTrialLicense is dependent on that dll)
             If checkRequiredAssembly("extensibility,", "version=""7.0.9466.0""") = False Then
-                unPackResource("extensibility", g_AppFold & "\" & "extensibility.dll", False)
-                g_dicInstallChecks.Add("DLLext", File.Exists(g_AppFold & "\" & "extensibility.dll"))
+                unPackResource("extensibility", sAppFold & "\" & "extensibility.dll", False)
+                g_dicInstallChecks.Add("DLLext", File.Exists(sAppFold & "\" & "extensibility.dll"))
             End If
 
             If checkRequiredAssembly("Microsoft.Office.Interop.Excel,", "version=""12.0.0.0000000""") = False Then
-                unPackResource("Microsoft_Office_Interop_Excel", g_AppFold & "\" & "Microsoft_Office_Interop_Excel.dll", False)
-                g_dicInstallChecks.Add("DLLofc", File.Exists(g_AppFold & "\" & "Microsoft_Office_Interop_Excel.dll"))
+                unPackResource("Microsoft_Office_Interop_Excel", sAppFold & "\" & "Microsoft_Office_Interop_Excel.dll", False)
+                g_dicInstallChecks.Add("DLLofc", File.Exists(sAppFold & "\" & "Microsoft_Office_Interop_Excel.dll"))
             End If
 
             If checkRequiredAssembly("Microsoft.Vbe.Interop,", "version=""12.0.0.0000000""") = False Then
-                unPackResource("Microsoft_Vbe_Interop", g_AppFold & "\" & "Microsoft_Vbe_Interop.dll", False)
-                g_dicInstallChecks.Add("DLLvbe", File.Exists(g_AppFold & "\" & "Microsoft_Vbe_Interop.dll"))
+                unPackResource("Microsoft_Vbe_Interop", sAppFold & "\" & "Microsoft_Vbe_Interop.dll", False)
+                g_dicInstallChecks.Add("DLLvbe", File.Exists(sAppFold & "\" & "Microsoft_Vbe_Interop.dll"))
             End If
             'register the APPLICATION
             Try
@@ -94,7 +94,7 @@ Module modInstaller
                 info.UseShellExecute = False
                 info.RedirectStandardOutput = True
                 info.RedirectStandardError = True
-                info.Arguments = "/SILENT /NOLOGO /CODEBASE " & """" & g_AppFold & "\" & g_sAppName & ".dll" & """"
+                info.Arguments = "/SILENT /NOLOGO /CODEBASE " & """" & sAppFold & "\" & g_sAppName & ".dll" & """"
                 info.WindowStyle = ProcessWindowStyle.Hidden
                 info.CreateNoWindow = True
                 Dim newProcess As New Process()
@@ -137,17 +137,17 @@ Module modInstaller
             Dim oReg2 As RegistryKey
             oReg2 = Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\" & g_sAppName, RegistryKeyPermissionCheck.ReadWriteSubTree)
             oReg2.SetValue("DisplayName", g_sAppName, RegistryValueKind.String)
-            oReg2.SetValue("DisplayVersion", FileVersionInfo.GetVersionInfo(g_AppFold & "\" & g_sAppName & ".dll").FileVersion.ToString(), RegistryValueKind.String)
+            oReg2.SetValue("DisplayVersion", FileVersionInfo.GetVersionInfo(sAppFold & "\" & g_sAppName & ".dll").FileVersion.ToString(), RegistryValueKind.String)
             oReg2.SetValue("UninstallString", g_sCommonAppFldr & "\PRIBEVIO\" & Reflection.Assembly.GetExecutingAssembly.GetName().Name & ".exe", RegistryValueKind.String)
             oReg2.SetValue("Publisher", "QuadeDor Solutions, LLC", RegistryValueKind.String)
             oReg2.SetValue("URLInfoAbout", "http://www.QuadeDorSolutions.com", RegistryValueKind.String)
             oReg2.SetValue("DisplayIcon", g_sCommonAppFldr & "\PRIBEVIO\" & Path.GetFileName(Reflection.Assembly.GetExecutingAssembly.Location), RegistryValueKind.String)
-            fi = New FileInfo(g_AppFold & "\" & g_sAppName & ".dll")
+            fi = New FileInfo(sAppFold & "\" & g_sAppName & ".dll")
             oReg2.SetValue("EstimatedSize", fi.Length * 0.000976562, RegistryValueKind.DWord)
             oReg2.Close()
             Try
-                createSettingsFile(g_SetFold & "\user.dat")
-                Set_Folder_Permissions(g_SetFold)
+                createSettingsFile(sSetFold & "\user.dat")
+                Set_Folder_Permissions(sSetFold)
             Catch ex As Exception
                 g_dicInstallChecks.Add("SET", ex.Message)
                 Throw New ApplicationException("ERROR (400) " & ex.Message)
@@ -156,10 +156,10 @@ Module modInstaller
             Dim sFN As String = Environment.GetEnvironmentVariable("temp") & "\" & g_sAppName & ".xml"
             If File.Exists(sFN) Then
                 Try
-                    File.Copy(sFN, g_SetFold & "\license.xml", True)
-                    File.SetAttributes(g_SetFold & "\license.xml", IO.FileAttributes.ReadOnly)
+                    File.Copy(sFN, sSetFold & "\license.xml", True)
+                    File.SetAttributes(sSetFold & "\license.xml", IO.FileAttributes.ReadOnly)
                     File.Delete(sFN)
-                    If g_Settings.Item("TransID").Length > 0 Then File.WriteAllText(g_SetFold & "\TID.txt", g_Settings.Item("TransID"))
+                    If g_Settings.Item("TransID").Length > 0 Then File.WriteAllText(sSetFold & "\TID.txt", g_Settings.Item("TransID"))
                 Catch ex As Exception
                     'Ignore
                 End Try
@@ -170,21 +170,21 @@ Module modInstaller
             For Each q As KeyValuePair(Of String, String) In g_dicInstallChecks
                 sb.AppendLine(q.Key & "=" & q.Value)
             Next
-            File.WriteAllText(g_AppFold & "\INSTALL_LOG.TXT", Convert.ToBase64String(Encoding.Unicode.GetBytes(sb.ToString)))
+            File.WriteAllText(sAppFold & "\INSTALL_LOG.TXT", Convert.ToBase64String(Encoding.Unicode.GetBytes(sb.ToString)))
             Throw New ApplicationException(ex.Message)
         End Try
     End Sub
-    Friend Sub uninstallApp(ByVal iLvl As Integer, ByVal g_appFold As String, ByVal g_setFold As String)
+    Friend Sub uninstallApp(ByVal iLvl As Integer, ByVal sAppFold As String, ByVal sSetFold As String)
         Try
             Dim sFN As String, sFN2 As String
             Try
-                If File.Exists(g_appFold & "\" & g_sAppName & ".dll") = True Then
+                If File.Exists(sAppFold & "\" & g_sAppName & ".dll") = True Then
                     Dim sdotNETver As String = System.Runtime.InteropServices.RuntimeEnvironment.GetSystemVersion()
                     Dim sRegAsm As String = "\Microsoft.NET\Framework\" & sdotNETver & "\Regasm.exe"
                     If g_dicInstallChecks("ExcelArch") = 64 Then sRegAsm = "\Microsoft.NET\Framework64\" & sdotNETver & "\Regasm.exe"
                     Dim info As New ProcessStartInfo(Environment.GetEnvironmentVariable("windir") & sRegAsm)
                     info.UseShellExecute = False
-                    info.Arguments = "/SILENT /NOLOGO /unregister " & """" & g_appFold & "\" & g_sAppName & ".dll" & """"
+                    info.Arguments = "/SILENT /NOLOGO /unregister " & """" & sAppFold & "\" & g_sAppName & ".dll" & """"
                     info.WindowStyle = ProcessWindowStyle.Hidden
                     info.CreateNoWindow = True
                     Dim newProcess As New Process()
@@ -205,7 +205,7 @@ Module modInstaller
                 Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\" & g_sAppName)
             Catch ex As Exception
             End Try
-            sFN = g_setFold & "\license.xml"
+            sFN = sSetFold & "\license.xml"
             If File.Exists(sFN) = True And g_Settings("LicType").Equals("Trial") = False Then
                 File.SetAttributes(sFN, IO.FileAttributes.Normal)
                 File.Copy(sFN, Environment.GetEnvironmentVariable("temp") & "\" & g_sAppName & ".xml", True)
@@ -227,10 +227,10 @@ Module modInstaller
 
             Select Case iLvl
                 Case 2
-                    File.SetAttributes(g_appFold & "\eula.txt", IO.FileAttributes.Normal)
-                    Directory.Delete(g_appFold, True)
+                    File.SetAttributes(sAppFold & "\eula.txt", IO.FileAttributes.Normal)
+                    Directory.Delete(sAppFold, True)
                 Case Else
-                    For Each s As String In Directory.GetFiles(g_appFold)
+                    For Each s As String In Directory.GetFiles(sAppFold)
                         File.SetAttributes(s, IO.FileAttributes.Normal)
                         File.Delete(s)
                     Next
@@ -257,14 +257,14 @@ Module modInstaller
     ''' <summary>
     ''' Determines if prior installations exist.
     ''' </summary>
-    ''' <param name="g_setFold">settings file folder to be checked.</param>
+    ''' <param name="sSetFold">settings file folder to be checked.</param>
     ''' <returns>True if a prior app install exists.</returns>
-    Friend Function priorAppInstall(ByRef g_setFold As String) As Boolean
+    Friend Function priorAppInstall(ByRef sSetFold As String) As Boolean
         Const cBASIC_LICENSE_FILE As Integer = 2
         Const c_xeSYS_SETTINGS_FILE As Integer = 3
         Dim iSum As Integer = 0
 
-        If File.Exists(g_setFold & "\license.xml") Then
+        If File.Exists(sSetFold & "\license.xml") Then
             Try
                 iSum += cBASIC_LICENSE_FILE
             Catch ex As Exception
@@ -272,9 +272,9 @@ Module modInstaller
             End Try
         End If
 
-        If File.Exists(g_setFold & "\user.dat") Then
+        If File.Exists(sSetFold & "\user.dat") Then
             Try
-                g_Settings = ReadSettingsFromFile((g_setFold & "\user.dat"))
+                g_Settings = ReadSettingsFromFile((sSetFold & "\user.dat"))
                 g_slicTryCnt = g_Settings("TryCnt")
                 iSum += c_xeSYS_SETTINGS_FILE
             Catch ex As Exception
