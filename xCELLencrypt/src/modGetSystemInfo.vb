@@ -53,7 +53,6 @@ Module modGetSystemInfo
     Friend Function getFirstCPUID() As String
         On Error Resume Next
         Dim CPUID As String = String.Empty
-        Dim mbsn As String = String.Empty
         Dim mc As ManagementClass = New ManagementClass("Win32_Processor")
         Dim moc As ManagementObjectCollection = mc.GetInstances()
 
@@ -62,7 +61,7 @@ Module modGetSystemInfo
                 CPUID = mo("ProcessorId").ToString()
             End If
             mo.Dispose()
-            Return CPUID.ToString()
+            Return CPUID
         Next
     End Function
     ''' <summary>
@@ -88,9 +87,7 @@ Module modGetSystemInfo
         strExcelVersion = strExcelVersion.Substring(strExcelVersion.LastIndexOf(".") + 1) + ".0"
 
         Dim rkExcelArchitecture As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Office\" + strExcelVersion + "\Excel\InstallRoot", False)
-        Dim intExcelArchitecture As Integer = If(rkExcelArchitecture IsNot Nothing And getOSarchitecture() = 64, 64, 32)
-
-        Return intExcelArchitecture
+        Return If(rkExcelArchitecture IsNot Nothing And getOSarchitecture() = 64, 64, 32)
     End Function
     Friend Function getCPUtype() As String
         On Error Resume Next
@@ -102,7 +99,7 @@ Module modGetSystemInfo
             ' Holds WMI's numeric architecture code as text, not a name.
             If Architecture = String.Empty Then Architecture = mo("Architecture").ToString()
             mo.Dispose()
-            Return Architecture.ToString()
+            Return Architecture
         Next
     End Function
     Friend Function getHardDriveSerial() As String
@@ -127,14 +124,14 @@ Module modGetSystemInfo
     ''' </summary>
     Friend Function getVolumeSerial(strVolume As String) As String
         Dim wmi As ManagementObject
-        Dim ldisk As String
+        Dim strVolSerial As String
         Try
             wmi = New ManagementObject("Win32_LogicalDisk.DeviceID=""" & strVolume & """")
-            ldisk = wmi.Properties("Volumeserialnumber").Value.ToString()
+            strVolSerial = wmi.Properties("Volumeserialnumber").Value.ToString()
         Catch ex As Exception
-            ldisk = "NOVOLUMESERIAL"
+            strVolSerial = "NOVOLUMESERIAL"
         End Try
-        Return ldisk
+        Return strVolSerial
     End Function
 #End Region
 #Region "Software"
@@ -160,7 +157,6 @@ Module modGetSystemInfo
     ''' </summary>
     Friend Function getExcelInstallDrive(strExcelVersion As String) As String
         On Error Resume Next
-        Dim strInstallDrive As String = String.Empty
         Dim rkExcelVersion As Microsoft.Win32.RegistryKey
         Dim strExcVersion As String = strExcelVersion
         strExcelVersion = strExcelVersion.Substring(strExcelVersion.LastIndexOf(".") + 1) + ".0"
@@ -260,9 +256,9 @@ Module modGetSystemInfo
     ''' </summary>
     Friend Function getWindowsProductIDreg() As String
         On Error Resume Next
-        Dim rkInstallDate As Microsoft.Win32.RegistryKey
-        rkInstallDate = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows NT\CurrentVersion", False)
-        Return rkInstallDate.GetValue("ProductId").ToString
+        Dim rkCurrentVersion As Microsoft.Win32.RegistryKey
+        rkCurrentVersion = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows NT\CurrentVersion", False)
+        Return rkCurrentVersion.GetValue("ProductId").ToString
     End Function
     ''' <summary>
     ''' Only the first character of the version is returned, so "6.1.7601" gives "6" and "10.0"
@@ -347,10 +343,10 @@ Module modGetSystemInfo
             Else 'hash the INPUT as a STRING
                 ' ASCIIEncoding.UTF8 is the shared UTF-8 encoding, so non-ASCII text is hashed as
                 ' UTF-8.
-                sHashOut = BitConverter.ToString(oHasher.ComputeHash(System.Text.ASCIIEncoding.UTF8.GetBytes(sDataToHash.ToString))).Replace("-", "")
+                sHashOut = BitConverter.ToString(oHasher.ComputeHash(System.Text.ASCIIEncoding.UTF8.GetBytes(sDataToHash))).Replace("-", "")
             End If
 
-            Return sHashOut.ToString
+            Return sHashOut
         Catch ex As Exception
             Return ex.ToString
         End Try
@@ -388,7 +384,7 @@ Module modGetSystemInfo
             ' drive the macro runs from.
             volSerial = getVolumeSerial(strExcelInstallDrive)    ' use Excel Install Drive
         Else 'macro is not running from Excel
-            volSerial = getVolumeSerial(System.Environment.SystemDirectory.Substring(0, 2).ToString())    ' use systemDirectory Drive
+            volSerial = getVolumeSerial(System.Environment.SystemDirectory.Substring(0, 2))    ' use systemDirectory Drive
         End If
 
         Dim hashInput As String = strExcelVersion + volSerial + "xCELLencrypt"
